@@ -1,0 +1,392 @@
+using System;
+using System.IO;
+using System.Xml.Schema;
+using System.Windows.Forms;
+
+namespace tbCmd {
+    class Folder {
+
+
+        private static string mAppFolder;
+        private static RunType mAppType;
+        private static bool mblnCreateDoc;
+        private static bool mblnCreateTemp;
+        private static string mDocFolder;
+        private static string mLangName;
+
+        static Folder() {
+            mAppFolder = string.Empty;
+            mAppType = RunType.Welmero;
+            mblnCreateDoc = true;
+            mblnCreateTemp = true;
+            mDocFolder = string.Empty;
+            mLangName = string.Empty;
+            try
+            {
+                string baseDirectory = (string)Folder.GetBaseDirectory(AppDomain.CurrentDomain);
+                mAppFolder = baseDirectory.TrimEnd(new char[]
+                {
+                    '\\'
+                }) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
+                if (!Folder.IsValidFolder(mAppFolder))
+                {
+                    string executablePath = (string)Folder.GetExecutablePath();
+                    mAppFolder = (string)Folder.CombinePath(executablePath.TrimEnd(new char[]
+                    {
+                        '\\'
+                    }), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442));
+                    if (!Folder.IsValidFolder(mAppFolder))
+                    {
+                        string text = Environment.CurrentDirectory;
+                        mAppFolder = text.TrimEnd(new char[]
+                        {
+                            '\\'
+                        }) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
+                    }
+                }
+                mAppFolder = (string)Folder.NormalizePath(mAppFolder) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
+                mAppType = Folder.GetRunType();
+                mLangName = Folder.GetLangName();
+                string oldConfigFile = (string)Folder.CombinePath(Folder.GetAppDataFolder(), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(1062));
+                if (File.Exists(oldConfigFile) && !File.Exists((string)Folder.GetConfigPath()))
+                {
+                    File.Move(oldConfigFile, ConfigIniFile);
+                }
+            }
+            catch (Exception ex)
+            {
+                Folder.LogError(ex.ToString(), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(1090));
+            }
+            Folder.CheckFolder();
+        }
+
+        public Folder() {
+        }
+
+        private static string GetLangName() {
+            return null;
+        }
+
+        private static RunType GetRunType() {
+            return default(RunType);
+        }
+
+        public static void CheckFolder()
+        {
+        }
+
+        public static bool CheckFolder(string path)
+        {
+            return true;
+        }
+
+        private static void CheckFolder(string path, bool blnCheckDoc)
+        {
+        }
+
+        public static bool ClearFolder()
+        {
+            return true;
+        }
+
+        public static bool ClearFolder(string path)
+        {
+            return true;
+        }
+
+        public static string GetTempFilePath()
+        {
+            return null;
+        }
+
+        public static string PathFormat(string path)
+        {
+            return null;
+        }
+
+        public static string AlbumThumbsFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string AppFile
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string AppFolder {
+            get {
+                return null;
+            }
+        }
+
+        public static string AppName
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static RunType AppType
+        {
+            get
+            {
+                return default(RunType);
+            }
+        }
+
+        public static string BackupAppRecordFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string BackupFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string CacheAppIconFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string CacheContact
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string CacheDeviceIconFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string CacheFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string CacheGameStoreFolder
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string CachePackagesFolder {
+            get {
+                return null;
+            }
+        }
+        public static string CacheStrongInstallAuthorizedFolder {
+            get {
+                return null;
+            }
+        }
+        public static string CacheStrongInstallFolder {
+            get {
+                return null;
+            }
+        }
+        public static string CacheWebFolder {
+            get {
+                return null;
+            }
+        }
+        public static string ConfigIniFile {
+            get {
+                return null;
+            }
+        }
+        public static string ConfigServerIniFile {
+            get {
+                return null;
+            }
+        }
+        public static string CrashLogDeviceInfo {
+            get {
+                return null;
+            }
+        }
+        public static string CrashLogDeviceInstalledSoft {
+            get {
+                return null;
+            }
+        }
+        public static string CrashLogPCInfo {
+            get {
+                return null;
+            }
+        }
+        public static string CrashLogWebOperateInfo {
+            get {
+                return null;
+            }
+        }
+        public static string Deb {
+            get {
+                return null;
+            }
+        }
+        public static string DocumentFolder {
+            get {
+                return null;
+            }
+        }
+        public static string DownloadFolder {
+            get {
+                return null;
+            }
+        }
+        public static string Emoticon {
+            get {
+                return null;
+            }
+        }
+        public static string ErrorImage
+        {
+            get
+            {
+                return null;
+            }
+        }
+
+        public static string FirmwareFolder {
+            get {
+                return null;
+            }
+        }
+        public static string LangFolder {
+            get {
+                return null;
+            }
+        }
+        public static string LangName {
+            get {
+                return null;
+            }
+        }
+        public static LanguageType LangType
+        {
+            get
+            {
+                return default(LanguageType);
+            }
+        }
+
+        public static string LyricsFolder {
+            get {
+                return null;
+            }
+        }
+        public static string M4rFolder {
+            get {
+                return null;
+            }
+        }
+        public static string Mp4Folder {
+            get {
+                return null;
+            }
+        }
+        public static string Plugins {
+            get {
+                return null;
+            }
+        }
+        public static string PublicStaging {
+            get {
+                return null;
+            }
+        }
+        public static string RingtoneFolder {
+            get {
+                return null;
+            }
+        }
+        public static string ScreenShotFolder {
+            get {
+                return null;
+            }
+        }
+        public static string TempFolder {
+            get {
+                return null;
+            }
+        }
+        public static string VideoFolder {
+            get {
+                return null;
+            }
+        }
+        public static string WallPaperFolder {
+            get {
+                return null;
+            }
+        }
+
+        internal static object GetBaseDirectory(object domain)
+        {
+            return null;
+        }
+
+        internal static bool IsValidFolder(object path)
+        {
+            return true;
+        }
+
+        internal static object GetExecutablePath()
+        {
+            return null;
+        }
+
+        internal static object CombinePath(object path1, object path2)
+        {
+            return null;
+        }
+
+        internal static object NormalizePath(object path)
+        {
+            return null;
+        }
+
+        internal static object GetAppDataFolder()
+        {
+            return null;
+        }
+
+        internal static object GetConfigPath()
+        {
+            return null;
+        }
+
+        internal static void LogError(object message, object source)
+        {
+        }
+    }
+}
