@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> Partial Class ReadMeForm
-    Inherits iTong.Components.tbBaseGuiForm
+    Inherits quameVik.Components.tbBaseGuiForm
 
     'Form 重写 Dispose，以清理组件列表。
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -19,18 +19,18 @@
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.RichTextBox1 = New System.Windows.Forms.RichTextBox
-        Me.btnClose = New iTong.Components.tbButton
-        Me.btn_close = New iTong.Components.tbButton
-        Me.picTuiCodeSmall = New iTong.Components.tbPictureBox
-        Me.lblTuiCode = New iTong.Components.tbLabel
-        Me.lblWelmero = New iTong.Components.tbLabel
-        Me.picWelmero = New iTong.Components.tbPictureBox
-        Me.lblTui = New iTong.Components.tbLabel
-        Me.picTui = New iTong.Components.tbPictureBox
-        Me.picTuiCodeLarge = New iTong.Components.tbPictureBox
-        Me.pnlBack1 = New iTong.Components.tbPanel
-        Me.pnlBanner = New iTong.Components.tbPanel
-        Me.pnlBanner2 = New iTong.Components.tbPanel
+        Me.btnClose = New quameVik.Components.tbButton
+        Me.btn_close = New quameVik.Components.tbButton
+        Me.picTuiCodeSmall = New quameVik.Components.tbPictureBox
+        Me.lblTuiCode = New quameVik.Components.tbLabel
+        Me.lblWelmero = New quameVik.Components.tbLabel
+        Me.picWelmero = New quameVik.Components.tbPictureBox
+        Me.lblTui = New quameVik.Components.tbLabel
+        Me.picTui = New quameVik.Components.tbPictureBox
+        Me.picTuiCodeLarge = New quameVik.Components.tbPictureBox
+        Me.pnlBack1 = New quameVik.Components.tbPanel
+        Me.pnlBanner = New quameVik.Components.tbPanel
+        Me.pnlBanner2 = New quameVik.Components.tbPanel
         CType(Me.picTuiCodeSmall, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picWelmero, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picTui, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -69,19 +69,19 @@
         Me.btnClose.tbAutoSize = False
         Me.btnClose.tbAutoSizeEx = False
         Me.btnClose.tbBackgroundImage = My.Resources.Resources.btn_4_white
-        Me.btnClose.tbBackgroundImageState = iTong.Components.ImageState.Hover
+        Me.btnClose.tbBackgroundImageState = quameVik.Components.ImageState.Hover
         Me.btnClose.tbBadgeNumber = 0
         Me.btnClose.tbBadgeNumberOffset = New System.Drawing.Point(0, 0)
         Me.btnClose.tbEndEllipsis = False
         Me.btnClose.tbIconHoldPlace = True
         Me.btnClose.tbIconImage = Nothing
         Me.btnClose.tbIconImageAlign = System.Drawing.ContentAlignment.MiddleCenter
-        Me.btnClose.tbIconImageState = iTong.Components.ImageState.Normal
+        Me.btnClose.tbIconImageState = quameVik.Components.ImageState.Normal
         Me.btnClose.tbIconMore = False
         Me.btnClose.tbIconMouseDown = Nothing
         Me.btnClose.tbIconMouseHover = Nothing
         Me.btnClose.tbIconMouseLeave = Nothing
-        Me.btnClose.tbIconPlaceText = iTong.Components.tbIconPlaceText.LeftCenter
+        Me.btnClose.tbIconPlaceText = quameVik.Components.tbIconPlaceText.LeftCenter
         Me.btnClose.tbIconReadOnly = Nothing
         Me.btnClose.tbImageMouseDown = Nothing
         Me.btnClose.tbImageMouseHover = Nothing
@@ -125,19 +125,19 @@
         Me.btn_close.tbAutoSize = True
         Me.btn_close.tbAutoSizeEx = False
         Me.btn_close.tbBackgroundImage = My.Resources.Resources.btn_close
-        Me.btn_close.tbBackgroundImageState = iTong.Components.ImageState.Down
+        Me.btn_close.tbBackgroundImageState = quameVik.Components.ImageState.Down
         Me.btn_close.tbBadgeNumber = 0
         Me.btn_close.tbBadgeNumberOffset = New System.Drawing.Point(0, 0)
         Me.btn_close.tbEndEllipsis = False
         Me.btn_close.tbIconHoldPlace = True
         Me.btn_close.tbIconImage = Nothing
         Me.btn_close.tbIconImageAlign = System.Drawing.ContentAlignment.MiddleCenter
-        Me.btn_close.tbIconImageState = iTong.Components.ImageState.Normal
+        Me.btn_close.tbIconImageState = quameVik.Components.ImageState.Normal
         Me.btn_close.tbIconMore = False
         Me.btn_close.tbIconMouseDown = Nothing
         Me.btn_close.tbIconMouseHover = Nothing
         Me.btn_close.tbIconMouseLeave = Nothing
-        Me.btn_close.tbIconPlaceText = iTong.Components.tbIconPlaceText.LeftCenter
+        Me.btn_close.tbIconPlaceText = quameVik.Components.tbIconPlaceText.LeftCenter
         Me.btn_close.tbIconReadOnly = Nothing
         Me.btn_close.tbImageMouseDown = Nothing
         Me.btn_close.tbImageMouseHover = Nothing
@@ -191,7 +191,7 @@
         Me.lblTuiCode.tbHideImage = False
         Me.lblTuiCode.tbIconImage = Nothing
         Me.lblTuiCode.tbIconImageAlign = System.Drawing.ContentAlignment.MiddleLeft
-        Me.lblTuiCode.tbIconPlaceText = iTong.Components.tbIconPlaceText.BottomCenter
+        Me.lblTuiCode.tbIconPlaceText = quameVik.Components.tbIconPlaceText.BottomCenter
         Me.lblTuiCode.tbShadow = False
         Me.lblTuiCode.tbShadowColor = System.Drawing.Color.FromArgb(CType(CType(22, Byte), Integer), CType(CType(74, Byte), Integer), CType(CType(160, Byte), Integer))
         Me.lblTuiCode.tbShadowOffset = New System.Drawing.Point(1, 1)
@@ -214,7 +214,7 @@
         Me.lblWelmero.tbHideImage = False
         Me.lblWelmero.tbIconImage = Nothing
         Me.lblWelmero.tbIconImageAlign = System.Drawing.ContentAlignment.MiddleLeft
-        Me.lblWelmero.tbIconPlaceText = iTong.Components.tbIconPlaceText.BottomCenter
+        Me.lblWelmero.tbIconPlaceText = quameVik.Components.tbIconPlaceText.BottomCenter
         Me.lblWelmero.tbShadow = False
         Me.lblWelmero.tbShadowColor = System.Drawing.Color.FromArgb(CType(CType(22, Byte), Integer), CType(CType(74, Byte), Integer), CType(CType(160, Byte), Integer))
         Me.lblWelmero.tbShadowOffset = New System.Drawing.Point(1, 1)
@@ -251,7 +251,7 @@
         Me.lblTui.tbHideImage = False
         Me.lblTui.tbIconImage = Nothing
         Me.lblTui.tbIconImageAlign = System.Drawing.ContentAlignment.MiddleLeft
-        Me.lblTui.tbIconPlaceText = iTong.Components.tbIconPlaceText.BottomCenter
+        Me.lblTui.tbIconPlaceText = quameVik.Components.tbIconPlaceText.BottomCenter
         Me.lblTui.tbShadow = False
         Me.lblTui.tbShadowColor = System.Drawing.Color.FromArgb(CType(CType(22, Byte), Integer), CType(CType(74, Byte), Integer), CType(CType(160, Byte), Integer))
         Me.lblTui.tbShadowOffset = New System.Drawing.Point(1, 1)
@@ -296,7 +296,7 @@
         Me.pnlBack1.Location = New System.Drawing.Point(11, 40)
         Me.pnlBack1.Name = "pnlBack1"
         Me.pnlBack1.Size = New System.Drawing.Size(678, 450)
-        Me.pnlBack1.SizeMode = iTong.Components.tbPanel.tbSizeMode.CustomSize
+        Me.pnlBack1.SizeMode = quameVik.Components.tbPanel.tbSizeMode.CustomSize
         Me.pnlBack1.TabIndex = 19
         Me.pnlBack1.tbBackgroundImage = Nothing
         Me.pnlBack1.tbShowWatermark = False
@@ -312,7 +312,7 @@
         Me.pnlBanner.Location = New System.Drawing.Point(1, 499)
         Me.pnlBanner.Name = "pnlBanner"
         Me.pnlBanner.Size = New System.Drawing.Size(698, 70)
-        Me.pnlBanner.SizeMode = iTong.Components.tbPanel.tbSizeMode.CustomSize
+        Me.pnlBanner.SizeMode = quameVik.Components.tbPanel.tbSizeMode.CustomSize
         Me.pnlBanner.TabIndex = 20
         Me.pnlBanner.tbBackgroundImage = Nothing
         Me.pnlBanner.tbShowWatermark = False
@@ -333,7 +333,7 @@
         Me.pnlBanner2.Location = New System.Drawing.Point(0, 1)
         Me.pnlBanner2.Name = "pnlBanner2"
         Me.pnlBanner2.Size = New System.Drawing.Size(698, 69)
-        Me.pnlBanner2.SizeMode = iTong.Components.tbPanel.tbSizeMode.CustomSize
+        Me.pnlBanner2.SizeMode = quameVik.Components.tbPanel.tbSizeMode.CustomSize
         Me.pnlBanner2.TabIndex = 18
         Me.pnlBanner2.tbBackgroundImage = Nothing
         Me.pnlBanner2.tbShowWatermark = False
@@ -370,16 +370,16 @@
 
     End Sub
     Friend WithEvents RichTextBox1 As System.Windows.Forms.RichTextBox
-    Friend WithEvents btnClose As iTong.Components.tbButton
-    Friend WithEvents btn_close As iTong.Components.tbButton
-    Friend WithEvents picTuiCodeSmall As iTong.Components.tbPictureBox
-    Friend WithEvents lblTuiCode As iTong.Components.tbLabel
-    Friend WithEvents lblWelmero As iTong.Components.tbLabel
-    Friend WithEvents picWelmero As iTong.Components.tbPictureBox
-    Friend WithEvents lblTui As iTong.Components.tbLabel
-    Friend WithEvents picTui As iTong.Components.tbPictureBox
-    Friend WithEvents picTuiCodeLarge As iTong.Components.tbPictureBox
-    Friend WithEvents pnlBack1 As iTong.Components.tbPanel
-    Friend WithEvents pnlBanner As iTong.Components.tbPanel
-    Friend WithEvents pnlBanner2 As iTong.Components.tbPanel
+    Friend WithEvents btnClose As quameVik.Components.tbButton
+    Friend WithEvents btn_close As quameVik.Components.tbButton
+    Friend WithEvents picTuiCodeSmall As quameVik.Components.tbPictureBox
+    Friend WithEvents lblTuiCode As quameVik.Components.tbLabel
+    Friend WithEvents lblWelmero As quameVik.Components.tbLabel
+    Friend WithEvents picWelmero As quameVik.Components.tbPictureBox
+    Friend WithEvents lblTui As quameVik.Components.tbLabel
+    Friend WithEvents picTui As quameVik.Components.tbPictureBox
+    Friend WithEvents picTuiCodeLarge As quameVik.Components.tbPictureBox
+    Friend WithEvents pnlBack1 As quameVik.Components.tbPanel
+    Friend WithEvents pnlBanner As quameVik.Components.tbPanel
+    Friend WithEvents pnlBanner2 As quameVik.Components.tbPanel
 End Class

@@ -1,8 +1,8 @@
 Imports System.Windows.Forms
 Imports System.Runtime.InteropServices
-Imports iTong.CoreFoundation
-Imports iTong.CoreReses
-Imports iTong.Components
+Imports quameVik.CoreFoundation
+Imports quameVik.CoreReses
+Imports quameVik.Components
 Imports System.IO
 Public Class ReadMeForm
     Inherits tbBaseGuiForm

@@ -3,8 +3,8 @@ using System.IO;
 using System.Xml.Schema;
 using System.Windows.Forms;
 
-namespace tbCmd {
-    class Folder {
+namespace quameVik.CoreFoundation {
+    public class Folder {
 
 
         private static string mAppFolder;
@@ -68,16 +68,32 @@ namespace tbCmd {
         }
 
         private static RunType GetRunType() {
-            return default(RunType);
+            foreach (RunType type in Enum.GetValues(typeof(RunType)))
+            {
+                if (File.Exists(Path.Combine(mAppFolder, type.ToString() + ".exe")))
+                    return type;
+            }
+            return RunType.Welmero;
         }
 
         public static void CheckFolder()
         {
+            if (mblnCreateDoc)
+                CheckFolder(DocumentFolder);
         }
 
         public static bool CheckFolder(string path)
         {
-            return true;
+            try
+            {
+                Directory.CreateDirectory(path);
+                return true;
+            }
+            catch (Exception ex)
+            {
+                LogError(ex.ToString(), "CheckFolder");
+                return false;
+            }
         }
 
         private static void CheckFolder(string path, bool blnCheckDoc)
@@ -116,13 +132,13 @@ namespace tbCmd {
         {
             get
             {
-                return null;
+                return Path.Combine(mAppFolder, AppName + ".exe");
             }
         }
 
         public static string AppFolder {
             get {
-                return null;
+                return mAppFolder;
             }
         }
 
@@ -130,7 +146,7 @@ namespace tbCmd {
         {
             get
             {
-                return null;
+                return mAppType.ToString();
             }
         }
 
@@ -138,7 +154,7 @@ namespace tbCmd {
         {
             get
             {
-                return default(RunType);
+                return mAppType;
             }
         }
 
@@ -220,12 +236,12 @@ namespace tbCmd {
         }
         public static string ConfigIniFile {
             get {
-                return null;
+                return Path.Combine(DocumentFolder, "Settings.ini");
             }
         }
         public static string ConfigServerIniFile {
             get {
-                return null;
+                return Path.Combine(DocumentFolder, "Server.ini");
             }
         }
         public static string CrashLogDeviceInfo {
@@ -255,12 +271,14 @@ namespace tbCmd {
         }
         public static string DocumentFolder {
             get {
-                return null;
+                if (mDocFolder.Length == 0)
+                    mDocFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), mAppType.ToString()) + Path.DirectorySeparatorChar;
+                return mDocFolder;
             }
         }
         public static string DownloadFolder {
             get {
-                return null;
+                return Path.Combine(DocumentFolder, "Download");
             }
         }
         public static string Emoticon {
@@ -283,7 +301,7 @@ namespace tbCmd {
         }
         public static string LangFolder {
             get {
-                return null;
+                return Path.Combine(mAppFolder, "Lang");
             }
         }
         public static string LangName {
@@ -352,41 +370,42 @@ namespace tbCmd {
 
         internal static object GetBaseDirectory(object domain)
         {
-            return null;
+            return ((AppDomain)domain).BaseDirectory;
         }
 
         internal static bool IsValidFolder(object path)
         {
-            return true;
+            return Directory.Exists((string)path);
         }
 
         internal static object GetExecutablePath()
         {
-            return null;
+            return Path.GetDirectoryName(Application.ExecutablePath);
         }
 
         internal static object CombinePath(object path1, object path2)
         {
-            return null;
+            return Path.Combine((string)path1, (string)path2);
         }
 
         internal static object NormalizePath(object path)
         {
-            return null;
+            return Path.GetFullPath((string)path).TrimEnd(Path.DirectorySeparatorChar);
         }
 
         internal static object GetAppDataFolder()
         {
-            return null;
+            return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
         }
 
         internal static object GetConfigPath()
         {
-            return null;
+            return ConfigIniFile;
         }
 
         internal static void LogError(object message, object source)
         {
+            System.Diagnostics.Trace.WriteLine(source + ": " + message);
         }
     }
 }
