@@ -211,7 +211,7 @@ Can_Do_Continue:
     Private Sub SetRunAsAdmin(ByVal appPath As String)
         If My.Computer.FileSystem.FileExists(appPath) = True Then
             Try
-                Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", True)
+                Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers")
                 myReg.SetValue(appPath, "RUNASADMIN")
             Catch
 
@@ -806,7 +806,7 @@ Can_Do_Continue:
             If Not Common.IsVshostMode AndAlso (Not CheckAutoRunStatus()) Then
                 'Regist Reg to autoRun
                 Dim myReg As Microsoft.Win32.RegistryKey
-                myReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+                myReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
                 myReg.SetValue(mStrTitle, mtbMobileServicePath & " /start")
             End If
         Catch ex As Exception
@@ -816,7 +816,7 @@ Can_Do_Continue:
     End Sub
 
     Private Function CheckAutoRunStatus() As Boolean
-        Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", False)
+        Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
         Dim myValue As Object = myReg.GetValue(mStrTitle)
         Dim needAction As Boolean = False
         If Not myValue Is Nothing Then
