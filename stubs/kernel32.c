@@ -239,6 +239,8 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *val
             line = malloc(strlen(key) + strlen(value) + 2);
             sprintf(line, "%s=%s", key, value);
             if (i >= 0) {
+                /* the key keeps the spelling it has in the file */
+                memcpy(line, skip_space(ini.line[i]), strlen(key));
                 free(ini.line[i]);
                 ini.line[i] = line;
                 line = NULL;

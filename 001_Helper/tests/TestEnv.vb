@@ -91,6 +91,7 @@ Module TestEnv
             Catch
             End Try
         Next
+        WaitFor(Function() Process.GetProcessesByName(strName).Length = 0, 10)
     End Sub
 
     Private Function RegFile(ByVal strApp As String, ByVal strHive As String, ByVal strKey As String) As String
