@@ -15,8 +15,7 @@ Public Class ShellApplication
     End Property
 
     Public Function [Namespace](ByVal vDir As Object) As ShellFolder
-        If CInt(vDir) = 25 Then Return New ShellFolder(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
-        Return New ShellFolder(CStr(vDir))
+        Return New ShellFolder(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
     End Function
 End Class
 

@@ -257,7 +257,7 @@ Can_Do_Continue:
                 Dim valLower As String = val.ToLower()
                 If val = strCommand Then
                     bNeedAction = True
-                ElseIf valLower.Contains(MainProcessName) OrElse valLower.Contains("tblite.exe") Then
+                ElseIf valLower.Contains(MainProcessName.ToLower()) OrElse valLower.Contains("tblite.exe") Then
                     If File.Exists(val.Replace(" ""%1""", "")) Then
                         bNeedAction = True
                     End If
@@ -533,6 +533,7 @@ Can_Do_Continue:
                 Dim val As String = actionReg.GetValue("Path").ToString()
                 Dim strAddinFilePath As String = Path.Combine(My.Application.Info.DirectoryPath, "Addin\npWelmeroAddin.dll")
                 If val.ToLower() = strAddinFilePath.ToLower() Then
+                    bNeedAction = True
                     Microsoft.Win32.Registry.LocalMachine.DeleteSubKey("SOFTWARE\MozillaPlugins\@welmero.com/welmero,version=0.1", False)
                 End If
                 actionReg.Close()

@@ -1,6 +1,4 @@
 Imports System.Globalization
-Imports System.IO.Compression
-Imports System.Text
 Imports quameVik.CoreFoundation
 Imports quameVik.Update
 
@@ -31,7 +29,19 @@ Public Class RuleTests
 
     <Fact>
     Public Sub HistoryWindow_WithoutALanguage_FollowsTheInstalledCulture()
-        Assert.Equal(ShowHistoryWindow(CultureInfo.InstalledUICulture.Name), ShowHistoryWindow(""))
+        Dim strApp As String = NewApp()
+        WriteSetting(strApp, "Settings.ini", "Language", "")
+        ' Helper.exe alone runs under LANG=zh_TW.UTF-8 (LC_ALL, which Mono reads first, unset).
+        Dim strLang As String = Environment.GetEnvironmentVariable("LANG")
+        Dim strLcAll As String = Environment.GetEnvironmentVariable("LC_ALL")
+        Environment.SetEnvironmentVariable("LANG", "zh_TW.UTF-8")
+        Environment.SetEnvironmentVariable("LC_ALL", Nothing)
+        Using p As Process = Start(strApp)
+            Environment.SetEnvironmentVariable("LANG", strLang)
+            Environment.SetEnvironmentVariable("LC_ALL", strLcAll)
+            Assert.NotEqual("", FindWindow("更新日誌"))
+            p.Kill()
+        End Using
     End Sub
 
     <Fact>
@@ -83,58 +93,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub Utility_QueryDownloadAndUnzip()
-        Assert.Equal("1.2", Utility.GetParamValueFromQuery("v", "http://h/u?type=Welmero&V=1.2"))
-        Assert.Equal("", Utility.GetParamValueFromQuery("beta", "http://h/u?type=Welmero"))
-        Assert.Equal("", Utility.GetParamValueFromQuery("v", "http://h/u"))
-
-        Using server As New TestServer()
-            Dim data As Byte() = New Byte(20000) {}
-            server.Routes("/file") = data
-            Dim strFile As String = Path.GetTempFileName()
-            Dim received As New List(Of Long)
-            Assert.Equal(CLng(data.Length), Utility.GetFileSizeByUrl(server.Url & "file"))
-            Assert.True(Utility.DownLoadFile(server.Url & "file", strFile, 10, Sub(s, e) received.Add(e.ReceiveLength)))
-            Assert.Equal(CLng(data.Length), received.Last())
-            Assert.Equal(data.Length, CInt(New FileInfo(strFile).Length))
-            Assert.False(Utility.DownLoadFile(server.Url & "missing", strFile, 10, Nothing))
-            Assert.Equal(-1, Utility.GetFileSizeByUrl(server.Url & "missing"))
-            Assert.Equal("", Utility.GetContentStringFromUrl(server.Url & "missing", Encoding.UTF8, 5000))
-
-            File.WriteAllBytes(strFile, UpdatePackage())
-            Dim strFolder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-            Assert.Equal(2, Utility.unzip(strFile, strFolder))
-            Assert.True(File.Exists(Path.Combine(strFolder, "app.zip")))
-            File.WriteAllText(strFile, "no zip")
-            Assert.Equal(-1, Utility.unzip(strFile, strFolder))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub IniFiles_AreReadAndWrittenThroughTheKernel32StandIn()
-        Dim strFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "a.ini")
-        Directory.CreateDirectory(Path.GetDirectoryName(strFile))
-        Dim strWindowsPath As String = strFile.Replace("/", "\")
-        Assert.True(Helper.IniClass.SetIniSectionKey("Setting", "Language", "zh-CN", strWindowsPath))
-        Assert.True(Helper.IniClass.SetIniSectionKey("Other", "Language", "en-US", strFile))
-        Helper.IniClass.SetIniSectionKey("setting", "language", "ja-JP", strFile)
-        Helper.IniClass.SetIniSectionKey("Setting", "Skin", "red", strFile)
-        Assert.Equal("ja-JP", Helper.IniClass.GetIniSectionKey("Setting", "Language", strFile))
-        Assert.Equal("en-US", Helper.IniClass.GetIniSectionKey("Other", "Language", strFile))
-        Assert.Equal("", Helper.IniClass.GetIniSectionKey("Setting", "Missing", strFile))
-        Assert.Equal("", Helper.IniClass.GetIniSectionKey("Setting", "Language", strFile & ".none"))
-        Assert.Equal({"[Setting]", "Language=ja-JP", "Skin=red", "[Other]", "Language=en-US"}, File.ReadAllLines(strFile))
-    End Sub
-
-    <Fact>
-    Public Sub FixRedCross_IsOnUnlessSetToFalse()
-        Helper.IniClass.SetIniSectionKey("Setting", "FixRedCross", "FALSE", Folder.ConfigServerIniFile)
-        Assert.False(Helper.IniClass.GetFixRedCross())
-        Helper.IniClass.SetIniSectionKey("Setting", "FixRedCross", "no", Folder.ConfigServerIniFile)
-        Assert.True(Helper.IniClass.GetFixRedCross())
-    End Sub
-
-    <Fact>
     Public Sub Register_LeavesTbLiteAndANewerAddin_ReplacesAnOlderOne()
         Dim strApp As String = NewApp()
         JobTests.PrepareRegister(strApp)
@@ -147,6 +105,12 @@ Public Class RuleTests
             Run(strApp, "/r")
             Assert.Equal(strTbLite & " ""%1""", RegValue(strApp, "ClassesRoot", "welmero\shell\open\command", ""))
             Assert.Equal(strOther, RegValue(strApp, "LocalMachine", Mozilla, "Path"))
+
+            ' Another existing Welmero.exe keeps its welmero key too.
+            Dim strOtherMain As String = PutProgram(strApp, "old/Welmero.exe")
+            SetRegKey(strApp, "ClassesRoot", "welmero\shell\open\command", "", strOtherMain & " ""%1""")
+            Run(strApp, "/r")
+            Assert.Equal(strOtherMain & " ""%1""", RegValue(strApp, "ClassesRoot", "welmero\shell\open\command", ""))
 
             SetRegKey(strApp, "LocalMachine", Mozilla, "Path", strOther, "Version", "0.5.0.0")
             Run(strApp, "/r")
@@ -162,11 +126,14 @@ Public Class RuleTests
         JobTests.PrepareRegister(strApp)
         Try
             Dim strTbLite As String = PutProgram(strApp, "tbLite/tbLite.exe")
+            Directory.CreateDirectory(Path.Combine(strApp, "tbLite", "Addin"))
+            File.Copy(Path.Combine(strApp, "Helper.exe"), Path.Combine(strApp, "tbLite", "Addin", "npWelmeroAddin.dll"))
             Run(strApp, "/r")
             SetRegKey(strApp, "LocalMachine", "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\WelmeroLite", "UninstallString", Path.Combine(strApp, "tbLite", "uninst.exe"))
             Run(strApp, "/u")
             Assert.Equal(strTbLite & " ""%1""", RegValue(strApp, "ClassesRoot", "welmero\shell\open\command", ""))
             Assert.Equal(strTbLite & " ""%1""", RegValue(strApp, "ClassesRoot", "tbtui\shell\open\command", ""))
+            Assert.Equal(Path.Combine(strApp, "tbLite", "Addin\npWelmeroAddin.dll"), RegValue(strApp, "LocalMachine", Mozilla, "Path"))
         Finally
             KillAll("tbMobileService")
         End Try

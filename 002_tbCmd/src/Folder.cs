@@ -272,7 +272,15 @@ namespace quameVik.CoreFoundation {
         public static string DocumentFolder {
             get {
                 if (mDocFolder.Length == 0)
-                    mDocFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), mAppType.ToString()) + Path.DirectorySeparatorChar;
+                {
+                    // Named as the history window names it: by the first of these programs in the app folder.
+                    string name = "Welmero";
+                    foreach (string exe in new string[] { "Welmero", "iClover", "Dongbo" })
+                    {
+                        if (File.Exists(Path.Combine(mAppFolder, exe + ".exe"))) { name = exe; break; }
+                    }
+                    mDocFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), name) + Path.DirectorySeparatorChar;
+                }
                 return mDocFolder;
             }
         }

@@ -119,7 +119,6 @@ Namespace Global.quameVik.Update
             body.Add("data", data)
             Try
                 Dim strUrl As String = Global.Helper.IniClass.GetIniSectionKey("Setting", "StatisticsUrl", Folder.ConfigServerIniFile)
-                If strUrl.Length = 0 Then strUrl = "http://stat.example/collect"
                 Using client As New WebClient()
                     client.Encoding = Encoding.UTF8
                     client.Headers(HttpRequestHeader.ContentType) = "application/json"

@@ -34,15 +34,21 @@ Namespace Global.quameVik.Components
             Dim sy() As Integer = {0, s(1), img.Height - s(3), img.Height}
             Dim dx() As Integer = {rect.Left, rect.Left + s(0), rect.Right - s(2), rect.Right}
             Dim dy() As Integer = {rect.Top, rect.Top + s(1), rect.Bottom - s(3), rect.Bottom}
-            For c As Integer = 0 To 2
-                For r As Integer = 0 To 2
-                    If sx(c + 1) > sx(c) AndAlso sy(r + 1) > sy(r) AndAlso dx(c + 1) > dx(c) AndAlso dy(r + 1) > dy(r) Then
-                        ' Corner points rather than a rectangle: Mono's GDI+ skips stretching along one axis only.
-                        Dim corners() As Point = {New Point(dx(c), dy(r)), New Point(dx(c + 1), dy(r)), New Point(dx(c), dy(r + 1))}
-                        g.DrawImage(img, corners, Rectangle.FromLTRB(sx(c), sy(r), sx(c + 1), sy(r + 1)), GraphicsUnit.Pixel)
-                    End If
+            ' Tiled with flips, each slice covers all of its part; the clip keeps it there, as Mono's GDI+ draws past it.
+            Using attributes As New Imaging.ImageAttributes()
+                attributes.SetWrapMode(WrapMode.TileFlipXY)
+                For c As Integer = 0 To 2
+                    For r As Integer = 0 To 2
+                        If sx(c + 1) > sx(c) AndAlso sy(r + 1) > sy(r) AndAlso dx(c + 1) > dx(c) AndAlso dy(r + 1) > dy(r) Then
+                            Dim part As Rectangle = Rectangle.FromLTRB(dx(c), dy(r), dx(c + 1), dy(r + 1))
+                            Dim state As GraphicsState = g.Save()
+                            g.SetClip(part, CombineMode.Intersect)
+                            g.DrawImage(img, part, sx(c), sy(r), sx(c + 1) - sx(c), sy(r + 1) - sy(r), GraphicsUnit.Pixel, attributes)
+                            g.Restore(state)
+                        End If
+                    Next
                 Next
-            Next
+            End Using
         End Sub
     End Module
 
