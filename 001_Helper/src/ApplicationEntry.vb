@@ -213,6 +213,7 @@ Can_Do_Continue:
             Try
                 Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers")
                 myReg.SetValue(appPath, "RUNASADMIN")
+                myReg.Close()
             Catch
 
             End Try
@@ -225,6 +226,7 @@ Can_Do_Continue:
         Try
             Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", True)
             myReg.DeleteValue(appPath)
+            myReg.Close()
         Catch ex As Exception
 
         End Try
@@ -809,6 +811,7 @@ Can_Do_Continue:
                 Dim myReg As Microsoft.Win32.RegistryKey
                 myReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
                 myReg.SetValue(mStrTitle, mtbMobileServicePath & " /start")
+                myReg.Close()
             End If
         Catch ex As Exception
             Common.LogException(ex.ToString())
@@ -819,6 +822,7 @@ Can_Do_Continue:
     Private Function CheckAutoRunStatus() As Boolean
         Dim myReg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
         Dim myValue As Object = myReg.GetValue(mStrTitle)
+        myReg.Close()
         Dim needAction As Boolean = False
         If Not myValue Is Nothing Then
             Dim strValue As String = myValue.ToString()
@@ -836,6 +840,7 @@ Can_Do_Continue:
                 Dim myReg As Microsoft.Win32.RegistryKey
                 myReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
                 myReg.DeleteValue(mStrTitle)
+                myReg.Close()
             End If
         Catch ex As Exception
             Common.LogException(ex.ToString())
@@ -968,7 +973,7 @@ Can_Do_Continue:
 
         Try
             Dim strName As String = MakeDownloadUrlName()
-            Dim strUrl As String = String.Format("http://patch.example/Patch/{0}", strName)
+            Dim strUrl As String = String.Format("https://patch.example/Patch/{0}", strName)
             Common.LogException("<<生成的下载地址：" & strUrl)
 
             Dim strParent As String = System.IO.Path.Combine(Folder.DownloadFolder, "Patch")

@@ -197,7 +197,7 @@ Public Class LiveUpdateForm
                         File.Delete(Me._strUpdateFile)
                     End If
 
-                    If Folder.AppType = RunType.dorrimex AndAlso Not String.IsNullOrEmpty(Me._strZipMD5) Then
+                    If Not String.IsNullOrEmpty(Me._strZipMD5) Then
                         Dim localMd5 As String = String.Empty
                         Using fstrm As New System.IO.FileStream(dowloadfileTemp, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
                             '计算指定Stream 对象的哈希值

@@ -23,6 +23,7 @@ Public Class ProcForm
     Private _isUpdateForX64 As Boolean = False	'是否更新为64位的
     Private _AutoUpdate As Boolean = False
     Private _isSilent As Boolean = False
+    Private _blnCheckFailed As Boolean = False   '检查更新失败
 
     <Runtime.InteropServices.DllImport("user32.dll")> _
     Public Shared Function SendMessage(ByVal hWnd As IntPtr, _
@@ -127,9 +128,11 @@ Public Class ProcForm
     Private Sub bgwCheckUpdate_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgwCheckUpdate.DoWork
         Try
             If My.Computer.Network.IsAvailable = False Then
+                Me._blnCheckFailed = True
                 Exit Sub
             End If
             Dim strUpdateInfo As String = Utility.GetContentStringFromUrl(Me._UrlUpdate, Encoding.UTF8, 15000)
+            Me._blnCheckFailed = String.IsNullOrEmpty(strUpdateInfo)
             If strUpdateInfo.StartsWith("1=") Then
 
                 If Me._strAppName.ToLower().Contains(("airdroid")) Then
@@ -150,10 +153,16 @@ Public Class ProcForm
 
 
         Catch ex As Exception
+            Me._blnCheckFailed = True
             Common.LogException(ex.ToString())
         End Try
     End Sub
     Private Sub bgwCheckUpdate_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bgwCheckUpdate.RunWorkerCompleted
+        If Me._blnCheckFailed Then
+            '检查失败，不提示已是最新版本
+            Me.AppExit()
+            Exit Sub
+        End If
         If String.IsNullOrEmpty(Me._strVersion) OrElse String.IsNullOrEmpty(Me._strUrl) Then
             '没有新版本
             Me.ShowTip(String.Format(Me.Language.GetString("Main.Message.UpdatedNewVersion"), Me._strAppName))

@@ -164,7 +164,7 @@ Public Class ReadMeForm
         Try
             Skin.Instance.GetSkin(True)
 
-            For Each frm As Form In Application.OpenForms
+            For Each frm As Form In New System.Collections.ArrayList(Application.OpenForms)
                 If TypeOf frm Is tbBaseGuiForm Then
                     CType(frm, tbBaseGuiForm).OverridSkin()
                     Application.DoEvents()

@@ -44,10 +44,10 @@ Public Class VersionCompare
             If tlist1(i) = tlist2(i) Then
                 Select Case tlist1(i)
                     Case VersionAnalyzer.CharType.Number
-                        ' A token shorter than 10 characters (the digit count of
-                        ' Integer.MaxValue) is parsed as Integer; a longer one is parsed as
-                        ' Long.
-                        If slist1(i).Length < Integer.MaxValue.ToString.Length Then
+                        ' Two tokens shorter than 10 characters (the digit count of
+                        ' Integer.MaxValue) are parsed as Integer; when either is longer, both
+                        ' are parsed as Long.
+                        If slist1(i).Length < Integer.MaxValue.ToString.Length AndAlso slist2(i).Length < Integer.MaxValue.ToString.Length Then
                             If Integer.Parse(slist1(i)) > Integer.Parse(slist2(i)) Then
                                 Return ver1
                             ElseIf Integer.Parse(slist1(i)) < Integer.Parse(slist2(i)) Then

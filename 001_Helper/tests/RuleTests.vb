@@ -89,7 +89,24 @@ Public Class RuleTests
             Assert.Equal(1, server.Count("GET /pkg.zip"))
             Assert.False(File.Exists(Path.Combine(strBroken, "Upgrade.dat")))
             Assert.False(File.Exists(Path.Combine(TempOf(strBroken), "tbUpgrade", "LiveUpdate.exe.args")))
+
+            ' A package whose MD5 differs from the one the server gives is dropped; a matching one starts.
+            JobTests.ServeUpdate(server)
+            For Each blnMatch As Boolean In {False, True}
+                Dim strChecked As String = NewApp()
+                Dim strMd5 As String = If(blnMatch, Common.ToHexString(Security.Cryptography.MD5.Create().ComputeHash(UpdatePackage())), New String("0"c, 32))
+                server.Answer("/update", "1=2.0.0.1=" & server.Url & "pkg.zip=" & server.Url & "log=" & strMd5 & "=0")
+                Assert.Equal(0, Run(strChecked, {"/silentupdate", "/notify", PutProgram(strChecked, "Welmero.exe"), "AirDroid", server.Url & "update", server.Url & "log", "0", "0"}))
+                Assert.Equal(blnMatch, File.Exists(Path.Combine(strChecked, "Upgrade.dat")))
+                Dim strArgs As String = Path.Combine(TempOf(strChecked), "tbUpgrade", "LiveUpdate.exe.args")
+                Assert.Equal(blnMatch, WaitFor(Function() File.Exists(strArgs), If(blnMatch, 20, 0)))
+            Next
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub CompareVersion_ANumberTokenBeyondInteger_IsComparedAsLong()
+        Assert.Equal("1.0.9999999999", Helper.VersionCompare.CompareVersion("1.0.5", "1.0.9999999999"))
     End Sub
 
     <Fact>

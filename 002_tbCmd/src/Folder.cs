@@ -413,7 +413,15 @@ namespace quameVik.CoreFoundation {
 
         internal static void LogError(object message, object source)
         {
-            System.Diagnostics.Trace.WriteLine(source + ": " + message);
+            try
+            {
+                string folder = Path.Combine(DocumentFolder, "Log");
+                Directory.CreateDirectory(folder);
+                File.AppendAllText(Path.Combine(folder, "Exception.log"), string.Format("{0:yyyy-MM-dd HH:mm:ss} {1} {2}\r\n", DateTime.Now, source, message), System.Text.Encoding.UTF8);
+            }
+            catch
+            {
+            }
         }
     }
 }
