@@ -94,7 +94,7 @@ Public Class RuleTests
             JobTests.ServeUpdate(server)
             For Each blnMatch As Boolean In {False, True}
                 Dim strChecked As String = NewApp()
-                Dim strMd5 As String = If(blnMatch, Common.ToHexString(Security.Cryptography.MD5.Create().ComputeHash(UpdatePackage())), New String("0"c, 32))
+                Dim strMd5 As String = If(blnMatch, Common.ToHexString(Security.Cryptography.MD5.Create().ComputeHash(server.Routes("/pkg.zip"))), New String("0"c, 32))
                 server.Answer("/update", "1=2.0.0.1=" & server.Url & "pkg.zip=" & server.Url & "log=" & strMd5 & "=0")
                 Assert.Equal(0, Run(strChecked, {"/silentupdate", "/notify", PutProgram(strChecked, "Welmero.exe"), "AirDroid", server.Url & "update", server.Url & "log", "0", "0"}))
                 Assert.Equal(blnMatch, File.Exists(Path.Combine(strChecked, "Upgrade.dat")))
