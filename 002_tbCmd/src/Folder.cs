@@ -23,32 +23,20 @@ namespace quameVik.CoreFoundation {
             mLangName = string.Empty;
             try
             {
-                string baseDirectory = (string)Folder.GetBaseDirectory(AppDomain.CurrentDomain);
-                mAppFolder = baseDirectory.TrimEnd(new char[]
-                {
-                    '\\'
-                }) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
+                mAppFolder = Folder.GetBaseDirectory(AppDomain.CurrentDomain).TrimEnd('\\') + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
                 if (!Folder.IsValidFolder(mAppFolder))
                 {
-                    string executablePath = (string)Folder.GetExecutablePath();
-                    mAppFolder = (string)Folder.CombinePath(executablePath.TrimEnd(new char[]
-                    {
-                        '\\'
-                    }), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442));
+                    mAppFolder = Folder.CombinePath(Folder.GetExecutablePath().TrimEnd('\\'), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442));
                     if (!Folder.IsValidFolder(mAppFolder))
                     {
-                        string text = Environment.CurrentDirectory;
-                        mAppFolder = text.TrimEnd(new char[]
-                        {
-                            '\\'
-                        }) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
+                        mAppFolder = Environment.CurrentDirectory.TrimEnd('\\') + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
                     }
                 }
-                mAppFolder = (string)Folder.NormalizePath(mAppFolder) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
+                mAppFolder = Folder.NormalizePath(mAppFolder) + RuntimeSupport.RuntimeSupportCore.exnYuFjoV(442);
                 mAppType = Folder.GetRunType();
                 mLangName = Folder.GetLangName();
-                string oldConfigFile = (string)Folder.CombinePath(Folder.GetAppDataFolder(), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(1062));
-                if (File.Exists(oldConfigFile) && !File.Exists((string)Folder.GetConfigPath()))
+                string oldConfigFile = Folder.CombinePath(Folder.GetAppDataFolder(), RuntimeSupport.RuntimeSupportCore.exnYuFjoV(1062));
+                if (File.Exists(oldConfigFile) && !File.Exists(Folder.GetConfigPath()))
                 {
                     File.Move(oldConfigFile, ConfigIniFile);
                 }
@@ -376,42 +364,42 @@ namespace quameVik.CoreFoundation {
             }
         }
 
-        internal static object GetBaseDirectory(object domain)
+        internal static string GetBaseDirectory(AppDomain domain)
         {
-            return ((AppDomain)domain).BaseDirectory;
+            return domain.BaseDirectory;
         }
 
-        internal static bool IsValidFolder(object path)
+        internal static bool IsValidFolder(string path)
         {
-            return Directory.Exists((string)path);
+            return Directory.Exists(path);
         }
 
-        internal static object GetExecutablePath()
+        internal static string GetExecutablePath()
         {
             return Path.GetDirectoryName(Application.ExecutablePath);
         }
 
-        internal static object CombinePath(object path1, object path2)
+        internal static string CombinePath(string path1, string path2)
         {
-            return Path.Combine((string)path1, (string)path2);
+            return Path.Combine(path1, path2);
         }
 
-        internal static object NormalizePath(object path)
+        internal static string NormalizePath(string path)
         {
-            return Path.GetFullPath((string)path).TrimEnd(Path.DirectorySeparatorChar);
+            return Path.GetFullPath(path).TrimEnd(Path.DirectorySeparatorChar);
         }
 
-        internal static object GetAppDataFolder()
+        internal static string GetAppDataFolder()
         {
             return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
         }
 
-        internal static object GetConfigPath()
+        internal static string GetConfigPath()
         {
             return ConfigIniFile;
         }
 
-        internal static void LogError(object message, object source)
+        internal static void LogError(string message, string source)
         {
             try
             {
