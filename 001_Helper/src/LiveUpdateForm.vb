@@ -376,10 +376,10 @@ Public Class LiveUpdateForm
     Private Function CheckProcessExist(ByVal processName As String) As Boolean
         Dim isExist As Boolean = False
         Dim module_processes() As Process = Process.GetProcesses()
-        Dim process_main As Process
-        For Each process_main In module_processes
+        Dim oneProcess As Process
+        For Each oneProcess In module_processes
             Try
-                If String.Compare(process_main.ProcessName, processName, True) = 0 Then
+                If String.Compare(oneProcess.ProcessName, processName, True) = 0 Then
                     isExist = True
                     Exit For
                 End If

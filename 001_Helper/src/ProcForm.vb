@@ -198,18 +198,18 @@ Public Class ProcForm
         Try
             Dim ExeFile As String = Path.GetFileNameWithoutExtension(processFile)
 
-            Dim XVideoProcess As Process
+            Dim oneProcess As Process
             Dim AllProcess() As Process = Process.GetProcesses()
-            For Each XVideoProcess In AllProcess
+            For Each oneProcess In AllProcess
                 Try
-                    If String.Compare(XVideoProcess.ProcessName, ExeFile, True) <> 0 Then
+                    If String.Compare(oneProcess.ProcessName, ExeFile, True) <> 0 Then
                         Continue For
                     End If
 
-                    If XVideoProcess.MainWindowHandle = IntPtr.Zero OrElse String.Compare(XVideoProcess.MainWindowTitle, Me.Text, True) = 0 OrElse _
-                        (String.Compare(XVideoProcess.MainWindowTitle, Me._FormLiveUpdateText, True) = 0) Then
+                    If oneProcess.MainWindowHandle = IntPtr.Zero OrElse String.Compare(oneProcess.MainWindowTitle, Me.Text, True) = 0 OrElse _
+                        (String.Compare(oneProcess.MainWindowTitle, Me._FormLiveUpdateText, True) = 0) Then
                         intCount += 1
-                        Me.ActiveApp(XVideoProcess)
+                        Me.ActiveApp(oneProcess)
                     End If
 
                 Catch ex As Exception
@@ -227,10 +227,10 @@ Public Class ProcForm
         Dim blnProcessExist As Boolean = False
         Try
             Dim MainExeFile As String = Path.GetFileNameWithoutExtension(Me._strMainExeFile)
-            Dim XVideoProcess As Process
+            Dim oneProcess As Process
             Dim Procs() As Process = Process.GetProcesses()
-            For Each XVideoProcess In Procs
-                If String.Compare(XVideoProcess.ProcessName, MainExeFile, True) = 0 Then
+            For Each oneProcess In Procs
+                If String.Compare(oneProcess.ProcessName, MainExeFile, True) = 0 Then
                     blnProcessExist = True
                     Exit For
                 End If
