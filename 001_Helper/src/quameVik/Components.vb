@@ -25,15 +25,15 @@ Namespace Global.quameVik.Components
         ''' </summary>
         Friend Sub DrawSplit(ByVal g As Graphics, ByVal img As Image, ByVal rect As Rectangle, ByVal strSplit As String)
             If img Is Nothing Then Return
-            Dim s() As Integer = {0, 0, 0, 0}
+            Dim border() As Integer = {0, 0, 0, 0}
             Dim parts() As String = (strSplit & "").Split(","c)
             For i As Integer = 0 To Math.Min(3, parts.Length - 1)
-                Integer.TryParse(parts(i), s(i))
+                Integer.TryParse(parts(i), border(i))
             Next
-            Dim sx() As Integer = {0, s(0), img.Width - s(2), img.Width}
-            Dim sy() As Integer = {0, s(1), img.Height - s(3), img.Height}
-            Dim dx() As Integer = {rect.Left, rect.Left + s(0), rect.Right - s(2), rect.Right}
-            Dim dy() As Integer = {rect.Top, rect.Top + s(1), rect.Bottom - s(3), rect.Bottom}
+            Dim sx() As Integer = {0, border(0), img.Width - border(2), img.Width}
+            Dim sy() As Integer = {0, border(1), img.Height - border(3), img.Height}
+            Dim dx() As Integer = {rect.Left, rect.Left + border(0), rect.Right - border(2), rect.Right}
+            Dim dy() As Integer = {rect.Top, rect.Top + border(1), rect.Bottom - border(3), rect.Bottom}
             ' Tiled with flips, each slice covers all of its part; the clip keeps it there, as Mono's GDI+ draws past it.
             Using attributes As New Imaging.ImageAttributes()
                 attributes.SetWrapMode(WrapMode.TileFlipXY)
