@@ -3,8 +3,8 @@ Imports quameVik.CoreFoundation
 Imports quameVik.Update
 
 ''' <summary>
-''' One test a job of JOBS.md, each through Helper.exe as its user starts it (job 12 through
-''' the window that receives the message).
+''' One test a command, each through Helper.exe as its user starts it (the skin reload message
+''' through the window that receives it).
 ''' </summary>
 Public Class JobTests
 
